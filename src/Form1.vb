@@ -126,6 +126,9 @@ Public Class Form1
         Catch ex As TimeoutException
             Err_disp(3, "")
             Exit Sub
+        Catch ex As InvalidOperationException
+            ' The window was closed during the read, and FormClosed closed the port.
+            Exit Sub
         End Try
 
         ' コンボボックスで選択されている転送モード
@@ -160,6 +163,8 @@ Public Class Form1
             Output_Text.Text = Output_Text.Text + "Cモード：" + TMDataTmp + vbCrLf
         Catch ex As TimeoutException
             Err_disp(3, "")
+        Catch ex As InvalidOperationException
+            ' The window was closed during the read, and FormClosed closed the port.
         End Try
     End Sub
 
@@ -245,12 +250,14 @@ Public Class Form1
 
         Catch ex As TimeoutException
             Err_disp(3, "")
+        Catch ex As InvalidOperationException
+            ' The window was closed during the read, and FormClosed closed the port.
         End Try
     End Sub
 
     ''' <summary>
-    ''' This re-enables Button_Read, so every early exit from Button_Read_Click depends on calling
-    ''' it first.
+    ''' This re-enables Button_Read, so every early exit from Button_Read_Click but the one for a
+    ''' closed window depends on calling it first.
     ''' </summary>
     Private Sub Err_disp(ByVal errcode As Integer, ByVal Response As String)
         ' サンプルのためエラー処理未実施。MessageBox表示のみ

@@ -97,6 +97,16 @@ Public Class Form1Tests
         Assert.True(Window.Button_Read.Enabled)
     End Sub
 
+    <Fact>
+    Public Sub ClosingTheWindowDuringAReadEndsTheRead()
+        Open("1")
+        ' Closed by the first DoEvents of the read, while it waits for the timing-mark count.
+        Window.BeginInvoke(New MethodInvoker(AddressOf Window.Close))
+        Read(0)
+        Assert.True(Window.IsDisposed)
+        Assert.Empty(Messages)
+    End Sub
+
     ' The error paths: each shows its message and leaves the button usable.
 
     <Fact>
