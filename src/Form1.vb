@@ -117,10 +117,8 @@ Public Class Form1
                 ' The form stays responsive while waiting for bytes; Button_Read stays disabled so
                 ' a second read cannot start.
                 Application.DoEvents()
-                ' ReadByte returns an Integer, and ToString turns it into decimal digits that Chr
-                ' converts back to a number, so each byte becomes one character. A silent reader
-                ' ends the loop with a TimeoutException after the 2000 ms ReadTimeout.
-                TMValue = TMValue + Chr(SerialPort1.ReadByte.ToString)   ' タイミングマーク数読み取り
+                ' A silent reader ends the loop with a TimeoutException after the 2000 ms ReadTimeout.
+                TMValue = TMValue + Chr(SerialPort1.ReadByte)   ' タイミングマーク数読み取り
             Loop Until TMValue.Length = 3            ' データが3byteあるか
             Output_Text.Text = "ﾀｲﾐﾝｸﾞﾏｰｸ数：" + TMValue + vbCrLf
         Catch ex As TimeoutException
@@ -158,7 +156,7 @@ Public Class Form1
             SerialPort1.Write(DLE + "C" + "001" + TMCount + ControlChars.Cr)  ' データ読み取り(Cモード)
             Do
                 Application.DoEvents()
-                TMDataTmp = TMDataTmp + Chr(SerialPort1.ReadByte.ToString)
+                TMDataTmp = TMDataTmp + Chr(SerialPort1.ReadByte)
             Loop Until TMDataTmp.Length = 3 * Val(TMCount)          ' データが3byteあるか
             Output_Text.Text = Output_Text.Text + "Cモード：" + TMDataTmp + vbCrLf
         Catch ex As TimeoutException
@@ -204,7 +202,7 @@ Public Class Form1
                     ReDim TmpString(CInt(Val(TMCount)))             ' 転送マーク数分配列確保
                     Do
                         Application.DoEvents()
-                        EMdStr = EMdStr + Chr(SerialPort1.ReadByte.ToString)    ' 1byteデータ読み込み
+                        EMdStr = EMdStr + Chr(SerialPort1.ReadByte)    ' 1byteデータ読み込み
                         ' InStr is 1-based, so for "ABC" plus CR DataRL is 4; Left keeps the CR in
                         ' the column text and Mid drops it from the buffer.
                         DataRL = InStr(EMdStr, ControlChars.Cr)                 ' crは来たか
@@ -220,7 +218,7 @@ Public Class Form1
                     Dim stropt  As Integer = 0
                     Do
                         Application.DoEvents()
-                        EMdStr = EMdStr + Chr(SerialPort1.ReadByte.ToString)
+                        EMdStr = EMdStr + Chr(SerialPort1.ReadByte)
                         ' In ESモード each column arrives as two CR-terminated fields; stropt says
                         ' which one is awaited, and the column is shown only after the second.
                         If stropt = 0 Then
