@@ -53,7 +53,7 @@ Public Class Form1
     Private Sub Button_Read_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Read.Click
         Dim Response    As String = ""
         Dim TMValue     As String = ""
-        Dim RsString    As String = ""
+        Dim Mode        As String = ""
 
         ' ボタンを押下不可に設定
         Button_Read.Enabled = False
@@ -130,12 +130,12 @@ Public Class Form1
         End Try
 
         ' コンボボックスで選択されている転送モード
-        RsString = Combo_ModeSelect.SelectedIndex
-        Select Case RsString
+        Mode = Combo_ModeSelect.SelectedIndex
+        Select Case Mode
             Case 0    ' Cモード
                 C_Mode(TMValue)
             Case 1, 2, 3, 4 ' Eモード
-                E_Series(TMValue, RsString)
+                E_Series(TMValue, Mode)
             Case Else
                 Err_disp(99, "")
                 Exit Sub
