@@ -215,26 +215,26 @@ Public Class Form1
                     Loop Until cntr = Val(TMCount)
                 Case 4
                     ReDim PairString(1, CInt(Val(TMCount)))         ' 転送マーク数分2次元配列確保
-                    Dim stropt  As Integer = 0
+                    Dim FieldIndex As Integer = 0
                     Do
                         Application.DoEvents()
                         EMdStr = EMdStr + Chr(SerialPort1.ReadByte)
-                        ' In ESモード each column arrives as two CR-terminated fields; stropt says
-                        ' which one is awaited, and the column is shown only after the second.
-                        If stropt = 0 Then
+                        ' In ESモード each column arrives as two CR-terminated fields; FieldIndex
+                        ' says which one is awaited, and the column is shown only after the second.
+                        If FieldIndex = 0 Then
                             DataRL = InStr(EMdStr, ControlChars.Cr)
                             If DataRL <> 0 Then
-                                PairString(stropt, cntr) = Microsoft.VisualBasic.Left(EMdStr, DataRL)
+                                PairString(FieldIndex, cntr) = Microsoft.VisualBasic.Left(EMdStr, DataRL)
                                 EMdStr = Mid(EMdStr, DataRL + 1)
-                                stropt = 1
+                                FieldIndex = 1
                             End If
-                        ElseIf stropt = 1 Then
+                        ElseIf FieldIndex = 1 Then
                             DataRL = InStr(EMdStr, ControlChars.Cr)
                             If DataRL <> 0 Then
-                                PairString(stropt, cntr) = Microsoft.VisualBasic.Left(EMdStr, DataRL)
+                                PairString(FieldIndex, cntr) = Microsoft.VisualBasic.Left(EMdStr, DataRL)
                                 EMdStr = Mid(EMdStr, DataRL + 1)
                                 Output_Text.Text = Output_Text.Text + Format(cntr + 1, "000") + "欄目：" + PairString(0, cntr) + PairString(1, cntr) + vbLf
-                                stropt = 0
+                                FieldIndex = 0
                                 cntr = cntr + 1
                             End If
                         Else
